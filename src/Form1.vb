@@ -20,6 +20,12 @@ Public Class Form1
 
     End Sub
 
+    Private Sub picSketch_MouseDown(ByVal sender As Object, ByVal e As MouseEventArgs)
+        _pixDown.X = e.X
+        _pixDown.Y = e.Y
+        _bDown = True
+    End Sub
+
     Private Sub picSketch_MouseMove(ByVal sender As Object, ByVal e As MouseEventArgs) Handles picSketch.MouseMove
         If _bDown = False Then
             Return
@@ -168,7 +174,9 @@ Public Class Form1
     End Sub
 
     Private Sub btnSave_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnSave.Click
-        _bmp.Save(_sJPG, Imaging.ImageFormat.Jpeg)
+        Using fs As New FileStream(_sJPG, FileMode.Create)
+            _bmp.Save(fs, Imaging.ImageFormat.Jpeg)
+        End Using
         ' The marker file's only content is the saved JPEG path.
         If _bAppend = True Then DropMarker(_sJPG)
 

@@ -1228,6 +1228,21 @@ Public Class pelritoUtils
         Return 0
     End Function
 
+    ''' <summary>
+    ''' Bearing in radians from point 1 to point 2, clockwise from the Y axis, with Y increasing upwards.
+    ''' </summary>
+    Shared Function GetBearing(ByVal x1 As Double, ByVal y1 As Double, ByVal x2 As Double, ByVal y2 As Double) As Double
+        Return Math.Atan2(x2 - x1, y2 - y1)
+    End Function
+
+    ''' <summary>
+    ''' Returns through x2 and y2 the point dist along the bearing brg (as GetBearing gives it) from x, y.
+    ''' </summary>
+    Shared Sub BrgDistCalc2D(ByVal x As Double, ByVal y As Double, ByVal brg As Double, ByVal dist As Double, ByRef x2 As Double, ByRef y2 As Double)
+        x2 = x + dist * Math.Sin(brg)
+        y2 = y + dist * Math.Cos(brg)
+    End Sub
+
     Shared Function FixTypeDesc(ByVal iFixType As Integer) As String
         Select Case iFixType
             Case 1
@@ -1245,4 +1260,14 @@ Public Class pelritoUtils
         End Select
     End Function
 
+End Class
+
+Public Class dPT
+    Public X As Double
+    Public Y As Double
+
+    Public Sub New(ByVal dX As Double, ByVal dY As Double)
+        X = dX
+        Y = dY
+    End Sub
 End Class
