@@ -14,7 +14,7 @@ runner="${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tool
 data=$(mktemp -d)
 set +e
 HOME="$data" MONO_IOMAP=all xvfb-run -a -s "-screen 0 1024x768x24" \
-  mono "$runner" tests/bin/Release/net48/pelrito.Tests.dll -parallel none | tee "$data/log"
+  mono "$runner" tests/bin/Release/net48/pelrito.Tests.dll -parallel none -noshadow | tee "$data/log"
 rc=${PIPESTATUS[0]}
 set -e
 sed -n 's/.*Total: \([0-9]*\), Errors: \([0-9]*\), Failed: \([0-9]*\), Skipped: \([0-9]*\).*/\1 \2 \3 \4/p' "$data/log" |

@@ -549,7 +549,7 @@ Public Class pelritoSIPControl
         ' appended.
         _sOriginalList = sList
         _sMultiSepChar = sMultiSeparator
-
+        _iLength = iLength
 
         ConfigureListControl()
 
@@ -1714,17 +1714,17 @@ Public Class pelritoSIPControl
         If iMode = 0 Then
 
             picKeyboard.Image = Nothing
-            picKeyboard.Image = New Bitmap(pelritoUtils.GetMyMobileResourcesFile("ABC.png"))
+            picKeyboard.Image = New Bitmap(New MemoryStream(File.ReadAllBytes(pelritoUtils.GetMyMobileResourcesFile("ABC.png"))))
 
         Else
 
             If _iShift = 0 Then
                 picKeyboard.Image = Nothing
-                picKeyboard.Image = New Bitmap(pelritoUtils.GetMyMobileResourcesFile("123.png"))
+                picKeyboard.Image = New Bitmap(New MemoryStream(File.ReadAllBytes(pelritoUtils.GetMyMobileResourcesFile("123.png"))))
 
             Else
                 picKeyboard.Image = Nothing
-                picKeyboard.Image = New Bitmap(pelritoUtils.GetMyMobileResourcesFile("SYM.png"))
+                picKeyboard.Image = New Bitmap(New MemoryStream(File.ReadAllBytes(pelritoUtils.GetMyMobileResourcesFile("SYM.png"))))
             End If
 
         End If

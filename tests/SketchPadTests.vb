@@ -21,14 +21,21 @@ Public Class SketchPadTests
         Return Find(f, "picSketch")
     End Function
 
+    ''' <summary>Opens the options with the tools icon when they are hidden, then taps the button.</summary>
+    Private Sub Menu(ByVal f As Form, ByVal sButton As String)
+        If Not Find(f, "panelOptions").Visible Then Click(Find(f, "picTools"))
+        Click(Find(f, sButton))
+    End Sub
+
     Private Sub SetMode(ByVal f As Form, ByVal sMode As String)
         Do Until Find(f, "btnArrows").Text = "Mode:" & sMode
-            Click(Find(f, "btnArrows"))
+            Menu(f, "btnArrows")
         Loop
+        Click(Find(f, "picTools"))
     End Sub
 
     Private Function SaveAndRead(ByVal f As Form, Optional ByVal sFile As String = Nothing) As Bitmap
-        Click(Find(f, "btnSave"))
+        Menu(f, "btnSave")
         Assert.True(f.IsDisposed)
         Return ReadPicture(If(sFile, _sJPG))
     End Function
@@ -81,7 +88,6 @@ Public Class SketchPadTests
     Public Sub ArrowHeadSitsAtThePressPoint()
         Dim f As Form = StartPad()
         SetMode(f, "Arrow")
-        Click(Find(f, "picTools"))
         Stroke(Sketch(f), 300, 300, 600, 300)
         Dim bmp As Bitmap = SaveAndRead(f)
         Dim dLen As Double = Screen.PrimaryScreen.WorkingArea.Width / 100
@@ -119,10 +125,29 @@ Public Class SketchPadTests
     End Sub
 
     <Fact>
+    Public Sub OtherTextTypedOnTheEntryPanelJoinsTheListSelected()
+        Dim f As Form = StartPad()
+        SetMode(f, "Text")
+        Dim cbo As ComboBox = CType(Find(f, "cboText"), ComboBox), sip As Control = Find(f, "mySIP")
+        cbo.SelectedIndex = 0
+        Assert.True(sip.Visible)
+        Type(sip, "gate")
+        Click(Find(sip, "mButtonAccept"))
+        Assert.False(sip.Visible)
+        Assert.Equal({"Gate", "<Other>"}, cbo.Items.Cast(Of String).ToArray)
+        Assert.Equal("Gate", cbo.SelectedItem)
+        cbo.SelectedIndex = 1
+        Type(sip, "x")
+        Click(Find(sip, "mButtonCancel"))
+        Assert.False(sip.Visible)
+        Assert.Equal({"Gate", "<Other>"}, cbo.Items.Cast(Of String).ToArray)
+        f.Close()
+    End Sub
+
+    <Fact>
     Public Sub CrosshairIsCentredOnThePressPoint()
         Dim f As Form = StartPad()
         SetMode(f, "Xhair")
-        Click(Find(f, "picTools"))
         Stroke(Sketch(f), 300, 300, 500, 400)
         Dim bmp As Bitmap = SaveAndRead(f)
         Assert.True(IsOrange(bmp.GetPixel(325, 300)), "ring")
@@ -141,7 +166,7 @@ Public Class SketchPadTests
         Assert.False(panel.Visible)
         Dim modes As New List(Of String)
         For i As Integer = 1 To 4
-            Click(btn)
+            Menu(f, "btnArrows")
             modes.Add(btn.Text & If(Find(f, "PanelText").Visible, "+list", ""))
         Next
         Assert.Equal({"Mode:Arrow", "Mode:Text+list", "Mode:Xhair", "Mode:Free"}, modes.ToArray)
@@ -152,8 +177,7 @@ Public Class SketchPadTests
     Public Sub ClearWipesTheStrokesAndHidesTheOptions()
         Dim f As Form = StartPad()
         Stroke(Sketch(f), 100, 100, 300, 100)
-        Click(Find(f, "picTools"))
-        Click(Find(f, "btnClear"))
+        Menu(f, "btnClear")
         Assert.False(Find(f, "panelOptions").Visible)
         Dim bmp As Bitmap = SaveAndRead(f)
         Assert.True(bmp.GetPixel(200, 100).GetBrightness > 0.9)
@@ -163,7 +187,7 @@ Public Class SketchPadTests
     Public Sub CancelClosesAndWritesNothing()
         Dim f As Form = StartPad()
         Stroke(Sketch(f), 100, 100, 300, 100)
-        Click(Find(f, "btnClose"))
+        Menu(f, "btnClose")
         Assert.True(f.IsDisposed)
         Assert.Empty(Directory.GetFiles(Temp))
     End Sub
