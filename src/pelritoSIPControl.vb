@@ -821,7 +821,7 @@ Public Class pelritoSIPControl
         Else
             'resizing...
             Try
-                Dim bm As New Bitmap(sSource)
+                Dim bm As New Bitmap(New MemoryStream(File.ReadAllBytes(sSource)))
                 ' The height keeps the aspect ratio: SENDPHOTOSIZE 640 on a 2048 x 1536 photo
                 ' gives 640 x 480.
                 Dim iScaleW As Integer = iResize, iScaleH As Integer = (iScaleW * bm.Height) / bm.Width
@@ -829,7 +829,9 @@ Public Class pelritoSIPControl
                 Dim g As Graphics = Graphics.FromImage(x)
                 g.DrawImage(bm, New Rectangle(0, 0, iScaleW, iScaleH), New Rectangle(0, 0, bm.Width, bm.Height), GraphicsUnit.Pixel)
                 g.Dispose()
-                x.Save(sDest, System.Drawing.Imaging.ImageFormat.Jpeg)
+                Using fs As New FileStream(sDest, FileMode.Create)
+                    x.Save(fs, System.Drawing.Imaging.ImageFormat.Jpeg)
+                End Using
                 bm.Dispose()
                 x.Dispose()
             Catch ex As Exception

@@ -354,6 +354,8 @@ Public Class pelritoUtils
 
     Shared Function StartNewApp(ByVal strEXE As String, ByVal strArg As String, Optional bCheckexists As Boolean = True, Optional bWait As Boolean = False, Optional bMinimized As Boolean = False) As Boolean
         If bCheckexists AndAlso System.IO.File.Exists(strEXE) = False Then Return False
+        ' The started program finds its own folder, and the files beside it, from this path.
+        strEXE = strEXE.Replace("\"c, System.IO.Path.DirectorySeparatorChar)
         Dim startInfo As New ProcessStartInfo
         startInfo.FileName = strEXE
         startInfo.Arguments = strArg

@@ -6,6 +6,7 @@ Public Class SipHost
     Public WithEvents Sip As New pelritoSIPControl
     Public ReadOnly Results As New List(Of String)
     Public ReadOnly Aux As New List(Of String)
+    Public DumpRequests As Integer
 
     Public Sub New()
         ClientSize = New Size(755, 640)
@@ -20,6 +21,10 @@ Public Class SipHost
 
     Private Sub Sip_eSIPAuxEvent(ByVal sField As String, ByVal sNewValue As String) Handles Sip.eSIPAuxEvent
         Aux.Add(sField & "=" & sNewValue)
+    End Sub
+
+    Private Sub Sip_eDumpRequest() Handles Sip.eDumpRequest
+        DumpRequests += 1
     End Sub
 
     Public Function Part(ByVal sName As String) As Control
