@@ -117,4 +117,11 @@ Public Class CaptureTests
         _h.Accept()
         Assert.Equal("True|Sketch|S.jpg|False", _h.Results.Last)
     End Sub
+
+    <Fact>
+    Public Sub ScannerPortThatWillNotOpenSaysSoInTheTextBox()
+        _h.Sip.ShowText("Scan", "", "Scan")
+        _h.Sip.OpenComPort(Path.Combine(Temp, "no-such-port"))
+        Assert.Equal("Port Open Failed", _h.Text1)
+    End Sub
 End Class
