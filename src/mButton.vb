@@ -42,7 +42,7 @@ Public Class mButton
         sImagePath = GetMyMobileResourcesFile(sMenuItem & ".PNG")
         If Not IO.File.Exists(sImagePath) Then sImagePath = GetMyMobileResourcesFile(sMenuItem & ".BMP")
         If IO.File.Exists(sImagePath) Then
-            Dim bmp As New Bitmap(sImagePath)
+            Dim bmp As New Bitmap(New IO.MemoryStream(IO.File.ReadAllBytes(sImagePath)))
             ' The tile takes the colour of the icon's top-left pixel so the picture blends into
             ' the button.
             Me.BackColor = bmp.GetPixel(0, 0)

@@ -419,16 +419,16 @@ Public Class pelritoUtils
         Dim sEntry As String = "," & sFieldName & ":"
         sJSON = "," & sJSON
 
-        Dim startpos As Integer = sNewJSON.IndexOf(sEntry)
+        Dim startpos As Integer = sJSON.IndexOf(sEntry)
         If startpos = -1 Then
-            startpos = sNewJSON.ToLower.IndexOf(sEntry.ToLower)
+            startpos = sJSON.ToLower.IndexOf(sEntry.ToLower)
         End If
 
         If startpos > -1 Then
             Dim begin As Integer = sJSON.IndexOf("""", startpos + 1)
             Dim endPos As Integer = sJSON.IndexOf("""", begin + 1)
             If endPos > 0 Then
-                sNewJSON = sNewJSON.Substring(0, startpos) & sNewJSON.Substring(endPos + 1)
+                sNewJSON = sJSON.Substring(0, startpos) & sJSON.Substring(endPos + 1)
             End If
         End If
 
