@@ -222,6 +222,7 @@ Public Class EntryPanelTests
         _h.TapRow(2)
         Pump(800)
         Assert.True(_h.Part("picKeyboard").Visible)
+        Assert.Equal("99", _h.Part("lblLength").Text)
         _h.Type("depot")
         _h.Accept()
         Assert.False(File.Exists(Path.Combine(KMatic, "CACHE", "SiteExtra.TXT")))
