@@ -186,6 +186,8 @@ Public Class EntryPanelTests
         _h.TapRow(2)
         Pump(800)
         Assert.Equal({"True|Colour|Green|True"}, _h.Results)
+        _h.Sip.ShowList("Side", "", "Side", "Left,Right", "")
+        Assert.Equal(-1, g.ActiveRowIndex)
     End Sub
 
     <Fact>

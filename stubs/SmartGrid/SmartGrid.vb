@@ -54,9 +54,9 @@ End Class
 
 Public Class GridCollection(Of T)
     Inherits ObjectModel.Collection(Of T)
-    Private _owner As Control
+    Private _owner As SmartGrid
 
-    Public Sub New(ByVal owner As Control)
+    Public Sub New(ByVal owner As SmartGrid)
         _owner = owner
     End Sub
 
@@ -67,6 +67,8 @@ Public Class GridCollection(Of T)
 
     Protected Overrides Sub ClearItems()
         MyBase.ClearItems()
+        ' Cleared rows leave the grid with no active row.
+        If Me Is _owner.Rows Then _owner.ActiveRowIndex = -1
         _owner.Invalidate()
     End Sub
 End Class
