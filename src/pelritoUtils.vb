@@ -518,7 +518,7 @@ Public Class pelritoUtils
         If startpos = -1 Then
             startpos = sJSON.ToLower.IndexOf("," & sField.ToLower & ":")
         End If
-        If startpos = -1 Then Return sJSON
+        If startpos = -1 Then Return sJSON.Substring(1)
         Dim fpos As Integer = startpos + ("," & sField & ":").Length
         Dim begin As Integer = sJSON.IndexOf("""", fpos + 1)
         If begin = -1 Then Return ""

@@ -19,6 +19,7 @@ Public Class UtilsTests
     Public Sub SettingsAreWrittenReadAndReplaced()
         SetConfigSetting("COMPANY", "Acme")
         SetConfigSetting("CAMERAMODE", "External")
+        Assert.StartsWith("COMPANY:", File.ReadAllText(Path.Combine(KMatic, "K-Config.txt")))
         SetConfigSetting("COMPANY", "Birch")
         Assert.Equal("Birch", GetConfigSetting("COMPANY"))
         Assert.Equal("External", GetConfigSetting("CAMERAMODE"))
