@@ -375,7 +375,7 @@ Public Class mButton
     Private Sub picBtn_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles picBtn.Paint
         ' Raised on every paint while the flag is set. The count and light are drawn afterwards,
         ' over the preview.
-        If _bRequestSymbolPreview Then RaiseEvent eRequestSymbolPreview(picBtn, _sCmd)
+        If _bRequestSymbolPreview Then RaiseEvent eRequestSymbolPreview(picBtn, _sCmd.Substring(9))
 
 
         If _sCornerMessage <> "" Then TopText(e.Graphics, _sCornerMessage)

@@ -94,6 +94,8 @@ Public Class TileTests
         Assert.Equal("", Part("lblCaption").Text)
         _tile.ShowImage(True)
         Assert.Contains("TreeRowSurvey", _previews)
+        Pump(100)
+        Assert.Equal({"TreeRowSurvey"}, _previews.Distinct())
     End Sub
 
     <Fact>
