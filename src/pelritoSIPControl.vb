@@ -1502,6 +1502,7 @@ Public Class pelritoSIPControl
         Dim sPictures() As String
 
         sPictures = System.IO.Directory.GetFiles(sPath, sFileFilter)
+        Array.Sort(sPictures)
 
 
         If sPictures.Count <= 0 Then
@@ -1518,7 +1519,7 @@ Public Class pelritoSIPControl
         pelritoUtils.pauseForSecs(1)
 
 
-        ' The last file in the listing is copied to the preview. Every file matching the filter is
+        ' The last file by name is copied to the preview. Every file matching the filter is
         ' then deleted, so the next poll does not pick it up again.
         File.Copy(sPictures(sPictures.Count - 1), sPreviewPhoto, True)
         MessageBox.Show("Copied")
@@ -1639,6 +1640,7 @@ Public Class pelritoSIPControl
 
             AddHandler Label1.Click, AddressOf Sub1Day_Click
             AddHandler Label2.Click, AddressOf Add1Day_Click
+            AddHandler Label3.Click, AddressOf panelAnother_Click
 
         End If
 

@@ -71,6 +71,9 @@ Public Class CaptureTests
         Dim sDcim As String = Path.Combine(KMatic, "DCIM")
         Directory.CreateDirectory(sDcim)
         SavePicture(Path.Combine(sDcim, "picture1.jpg"), 300, 200)
+        ' Older shots wait beside it, listed after it on this disk; the last by name comes in.
+        SavePicture(Path.Combine(sDcim, "picture01.jpg"), 200, 100)
+        SavePicture(Path.Combine(sDcim, "picture05.jpg"), 200, 100)
         File.WriteAllText(Path.Combine(KMatic, "K-Config.txt"), "CAMERAMODE:""External"",EXTERNALPHOTOFOLDER:""" & sDcim & "/*.jpg"",")
         DismissDialogs(_h)
         _h.Sip.ShowCamera("Ext", "", Path.Combine(_sJob, "E.jpg"), "Ext")
@@ -80,6 +83,20 @@ Public Class CaptureTests
         _h.Accept()
         Assert.Equal({"True|Ext|E.jpg|False"}, _h.Results)
         Assert.Equal(300, ReadPicture(Path.Combine(_sJob, "E.jpg")).Width)
+    End Sub
+
+    <Fact>
+    Public Sub PocketMultiPhotosKeepEachShotWithAddAndListThemAll()
+        File.WriteAllText(Path.Combine(KMatic, "K-Config.txt"), "COMPANY:""MELNEDOR"",")
+        _h.Sip.ShowCamera("Pics", "", Path.Combine(_sJob, "A.jpg"), "Pics")
+        Click(_h.Part("panelCamera"))
+        Assert.True(WaitFor(Function() Loaded("Activate Camera")))
+        Click(_h.Part("Label3"))
+        Assert.Equal("A.jpg, ", _h.Text1)
+        Assert.True(WaitFor(Function() Loaded("Activate Camera")))
+        _h.Accept()
+        Assert.Equal({"True|Pics|A.jpg, A(1).jpg,|False"}, _h.Results)
+        Assert.True(File.Exists(Path.Combine(_sOutbox, "A(1).jpg")))
     End Sub
 
     <Fact>
