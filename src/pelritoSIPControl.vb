@@ -1501,6 +1501,7 @@ Public Class pelritoSIPControl
 
         Dim sPictures() As String
 
+        If Not System.IO.Directory.Exists(sPath) Then Return False
         sPictures = System.IO.Directory.GetFiles(sPath, sFileFilter)
         Array.Sort(sPictures)
 
@@ -1522,9 +1523,7 @@ Public Class pelritoSIPControl
         ' The last file by name is copied to the preview. Every file matching the filter is
         ' then deleted, so the next poll does not pick it up again.
         File.Copy(sPictures(sPictures.Count - 1), sPreviewPhoto, True)
-        MessageBox.Show("Copied")
         pelritoUtils.DeleteFiles(sPath, sFileFilter)
-        MessageBox.Show(" deleted")
         Me.TimerNewPhoto.Enabled = True
     End Function
 

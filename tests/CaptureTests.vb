@@ -68,21 +68,25 @@ Public Class CaptureTests
 
     <Fact>
     Public Sub ExternalCameraTakesThePictureFromItsFolder()
-        Dim sDcim As String = Path.Combine(KMatic, "DCIM")
-        Directory.CreateDirectory(sDcim)
-        SavePicture(Path.Combine(sDcim, "picture1.jpg"), 300, 200)
+        Dim sDcim As String = Path.Combine(KMatic, "DCIM"), sShots As String = Path.Combine(KMatic, "Shots")
+        Directory.CreateDirectory(sShots)
+        SavePicture(Path.Combine(sShots, "picture1.jpg"), 300, 200)
         ' Older shots wait beside it, listed after it on this disk; the last by name comes in.
-        SavePicture(Path.Combine(sDcim, "picture01.jpg"), 200, 100)
-        SavePicture(Path.Combine(sDcim, "picture05.jpg"), 200, 100)
+        SavePicture(Path.Combine(sShots, "picture01.jpg"), 200, 100)
+        SavePicture(Path.Combine(sShots, "picture05.jpg"), 200, 100)
         File.WriteAllText(Path.Combine(KMatic, "K-Config.txt"), "CAMERAMODE:""External"",EXTERNALPHOTOFOLDER:""" & sDcim & "/*.jpg"",")
-        DismissDialogs(_h)
+        Dim dialogs As List(Of String) = DismissDialogs(_h)
         _h.Sip.ShowCamera("Ext", "", Path.Combine(_sJob, "E.jpg"), "Ext")
+        ' The camera's folder appears, with its shots, only after a few polls.
+        Pump(1200)
+        Directory.Move(sShots, sDcim)
         Assert.True(WaitFor(Function() Loaded("Activate Camera")))
         Assert.Equal(300, Preview().Image.Width)
         Assert.Empty(Directory.GetFiles(sDcim))
         _h.Accept()
         Assert.Equal({"True|Ext|E.jpg|False"}, _h.Results)
         Assert.Equal(300, ReadPicture(Path.Combine(_sJob, "E.jpg")).Width)
+        Assert.Empty(dialogs)
     End Sub
 
     <Fact>
