@@ -1128,15 +1128,14 @@ Public Class pelritoSIPControl
             If _sMultiSepChar <> "" Then
 
                 If _sOriginalList.Contains("<Add") Then
-                    ' Re-shows the list with only the new value as the current value, so only
-                    ' items contained in it come back ticked. eSIPcomplete is not raised on this
-                    ' path.
-                    ShowList(_sField, txtText.Text, lblDesc.Text, _sOriginalList, _sMultiSepChar)
+                    ' Re-shows the list with the ticked items and the new value as the current
+                    ' value, so they come back ticked. eSIPcomplete is not raised on this path.
+                    ShowList(_sField, _sCurrentSelection & _sMultiSepChar & txtText.Text, lblDesc.Text.Replace("Enter ", ""), _sOriginalList, _sMultiSepChar)
 
 
                     Exit Sub
                 Else
-                    txtText.Text = _sCurrentSelection & _sMultiSepChar & txtText.Text
+                    If _sCurrentSelection <> "" Then txtText.Text = _sCurrentSelection & _sMultiSepChar & txtText.Text
 
                 End If
 
