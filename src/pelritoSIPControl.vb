@@ -1878,9 +1878,9 @@ Public Class pelritoSIPControl
                     SetKeyboardImage(0)
 
                 Else
+                    If _iShift = 1 Or _iShift = 2 Then s = ToSymbol(s)
                     If _bNumericOnly And Not ValidDigit(s) Then Exit Sub
 
-                    If _iShift = 1 Or _iShift = 2 Then s = ToSymbol(s)
                     If _iShift = 1 Then
                         _iShift = 0
                         SetKeyboardImage(1)

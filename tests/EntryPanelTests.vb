@@ -138,7 +138,8 @@ Public Class EntryPanelTests
         Dim warnings As List(Of String) = DismissDialogs(_h)
         _h.Sip.ShowNumeric("Qty", "", "Quantity", 5, 0, "10", "50")
         _h.Key("A", True)
-        _h.Type("*5", True)
+        ' A shifted minus is a backslash, which a number cannot hold.
+        _h.Type("*5^-", True)
         Assert.Equal("5", _h.Text1)
         _h.Accept()
         _h.Key("\", True)
