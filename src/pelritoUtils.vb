@@ -560,7 +560,7 @@ Public Class pelritoUtils
         If File.Exists(sJob) = False Then Return ""
 
         Dim objStreamWriter As StreamReader = New StreamReader(sJob)
-        Dim sHeader As String = objStreamWriter.ReadLine()
+        Dim sHeader As String = objStreamWriter.ReadLine() & ""
         objStreamWriter.Close()
         Return ExtractJSONfield(sField, sHeader)
 
