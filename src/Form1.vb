@@ -185,9 +185,9 @@ Public Class Form1
 
     Private Sub LoadImage(ByRef bmp As Bitmap, ByVal sFile As String)
         If isPC() = True Then
-            Dim sr As New StreamReader(sFile)
-            bmp = New Bitmap(sr.BaseStream)
-            sr.Close()
+            Using sr As New StreamReader(sFile), bmpFile As New Bitmap(sr.BaseStream)
+                bmp = New Bitmap(bmpFile)
+            End Using
         Else
             bmp = New Bitmap(sFile)
         End If

@@ -1441,13 +1441,13 @@ Public Class pelritoSIPControl
 
         Try
             If pelritoUtils.isPC() Then
-                Dim sr As IO.StreamReader = New StreamReader(sPreviewFile)
-                pic.Image = New Bitmap(sr.BaseStream)
-                sr.Close()
+                Using sr As IO.StreamReader = New StreamReader(sPreviewFile), bmpFile As New Bitmap(sr.BaseStream)
+                    pic.Image = New Bitmap(bmpFile)
+                End Using
             Else
-                Dim sr As IO.StreamReader = New StreamReader(sPreviewFile)
-                pic.Image = New Bitmap(sr.BaseStream)
-                sr.Close()
+                Using sr As IO.StreamReader = New StreamReader(sPreviewFile), bmpFile As New Bitmap(sr.BaseStream)
+                    pic.Image = New Bitmap(bmpFile)
+                End Using
 
                 ' On the device the box keeps its height and takes the image's aspect ratio: a 4:3
                 ' image in a 300 px high box becomes 400 px wide and is centred.
