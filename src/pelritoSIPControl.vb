@@ -2085,9 +2085,10 @@ Public Class pelritoSIPControl
             Catch
             End Try
 
-            ' DataReceived runs off the UI thread, so the text box is updated through Invoke.
+            ' DataReceived runs off the UI thread, so the text box is updated through BeginInvoke,
+            ' which does not wait for a UI thread that may be closing the port.
             If txtText.InvokeRequired Then
-                txtText.Invoke(New MethodInvoker(AddressOf UpdateMainTextBox))
+                txtText.BeginInvoke(New MethodInvoker(AddressOf UpdateMainTextBox))
             Else
                 Call UpdateMainTextBox()
             End If
