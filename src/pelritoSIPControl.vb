@@ -729,6 +729,8 @@ Public Class pelritoSIPControl
                 _bMultiYumaPhoto = True
             Else
                 _bMultiPocketPhotos = True
+                ' The Add option above was checked before this flag was set.
+                If sShowFile <> "" Then Call ShowAddOption()
             End If
 
 
