@@ -116,8 +116,8 @@ Public Class pelritoUtils
      ByVal flags As Integer) As Integer
 
     Private Declare Function W32_PlaySound Lib "winmm.dll" Alias _
-     "PlaySoundA" (ByVal lpszName As String, ByVal hModule As Long, _
-     ByVal iSuspend As Long) As Long
+     "PlaySoundA" (ByVal lpszName As String, ByVal hModule As IntPtr, _
+     ByVal iSuspend As Integer) As Integer
 
 
     Shared Sub pauseForSecs(ByVal dSecs As Double)
