@@ -34,7 +34,9 @@ Public Class Form1
             Dim g As Graphics
             Dim gg As Graphics
             gg = Graphics.FromImage(_bmp)
-            gg.DrawLine(New System.Drawing.Pen(Color.Black, 3), _pixDown.X, _pixDown.Y, e.X, e.Y)
+            Using penStroke As New System.Drawing.Pen(Color.Black, 3)
+                gg.DrawLine(penStroke, _pixDown.X, _pixDown.Y, e.X, e.Y)
+            End Using
             gg.Dispose()
 
             g = picSketch.CreateGraphics
@@ -133,8 +135,12 @@ Public Class Form1
         ' The text box is centred on the tapped point, not anchored at its corner.
         p1.X = CInt(p1.X - (sf.Width / 2.0F))
         p1.Y = CInt(p1.Y - (sf.Height / 2.0F))
-        g.FillRectangle(New System.Drawing.SolidBrush(Color.DarkOrange), p1.X, p1.Y, CInt(sf.Width), CInt(sf.Height))
-        g.DrawString(sText, myFont, New System.Drawing.SolidBrush(Color.White), p1.X, p1.Y)
+        Using brBack As New System.Drawing.SolidBrush(Color.DarkOrange), brText As New System.Drawing.SolidBrush(Color.White)
+            g.FillRectangle(brBack, p1.X, p1.Y, CInt(sf.Width), CInt(sf.Height))
+            g.DrawString(sText, myFont, brText, p1.X, p1.Y)
+        End Using
+        myFont.Dispose()
+        g.Dispose()
 
         RefreshDisplay()
     End Sub
@@ -216,6 +222,7 @@ Public Class Form1
 
 
         If _bmp Is Nothing = False Then
+            _bmp.Dispose()
             _bmp = Nothing
         End If
 

@@ -174,7 +174,9 @@ Public Class mButton
         Dim iWidth As Integer
         iWidth = (Me.picBtn.Height / 2)
         Dim rect As New Rectangle(Me.picBtn.Width - iWidth, 0, iWidth, iWidth)
-        g.DrawString(sMsg & " unsent form(s)", New Font("Tahoma", 8, FontStyle.Regular), New SolidBrush(Color.White), pixels(4), pixels(1))
+        Using f As New Font("Tahoma", 8, FontStyle.Regular), br As New SolidBrush(Color.White)
+            g.DrawString(sMsg & " unsent form(s)", f, br, pixels(4), pixels(1))
+        End Using
     End Sub
 
     Private Sub CornerCircle(ByVal g As Graphics, ByVal c As Color)
@@ -183,8 +185,10 @@ Public Class mButton
         ' Black means no light, so nothing is drawn.
         If c.R = 0 And c.G = 0 And c.B = 0 Then Exit Sub
         Dim rect As New Rectangle(Me.picBtn.Width - iWidth - pixels(2), pixels(2), iWidth, iWidth)
-        g.FillEllipse(New SolidBrush(c), rect)
-        g.DrawEllipse(New Pen(Color.White, 2), rect)
+        Using br As New SolidBrush(c), penRing As New Pen(Color.White, 2)
+            g.FillEllipse(br, rect)
+            g.DrawEllipse(penRing, rect)
+        End Using
     End Sub
 
     ''' <summary>

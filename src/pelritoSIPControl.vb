@@ -1715,6 +1715,7 @@ Public Class pelritoSIPControl
     End Function
 
     Private Sub SetKeyboardImage(ByVal iMode As Integer)
+        If picKeyboard.Image IsNot Nothing Then picKeyboard.Image.Dispose()
         If iMode = 0 Then
 
             picKeyboard.Image = Nothing
@@ -1931,7 +1932,9 @@ Public Class pelritoSIPControl
         Dim iLeft As Integer = pelritoUtils.pixels(6)
         Dim iTop As Integer = pelritoUtils.pixels(186)
 
-        e.Graphics.FillEllipse(New SolidBrush(col), iLeft, iTop, iSize, iSize)
+        Using br As New SolidBrush(col)
+            e.Graphics.FillEllipse(br, iLeft, iTop, iSize, iSize)
+        End Using
 
     End Sub
 #End Region
