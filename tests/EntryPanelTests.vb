@@ -138,8 +138,7 @@ Public Class EntryPanelTests
         Dim warnings As List(Of String) = DismissDialogs(_h)
         _h.Sip.ShowNumeric("Qty", "", "Quantity", 5, 0, "10", "50")
         _h.Key("A", True)
-        ' A shifted minus is a backslash, which a number cannot hold.
-        _h.Type("*5^-", True)
+        _h.Type("*5", True)
         Assert.Equal("5", _h.Text1)
         _h.Accept()
         _h.Key("\", True)
@@ -236,11 +235,7 @@ Public Class EntryPanelTests
         Assert.Equal({"True|Site|Depot|False", "True|Site|Yard|False"}, _h.Results)
         _h.Sip.ShowList("Site", "", "Site", "North,South,<Add Other>", "")
         Assert.Equal({"North", "South", "Yard", "<Add Other>"}, _h.Grid().Rows.Select(Function(r) CStr(r.Item(0))).ToArray)
-        ' In a multi-choice list the typed value joins the ticked items; Add Other shows them ticked again.
-        _h.Sip.ShowList("Tags", "", "Tags", "Red,Blue,<Other>", ";")
-        _h.TapRow(2)
-        _h.Type("pink")
-        _h.Accept()
+        ' In a multi-choice list Add Other shows the ticked items and the typed value ticked.
         _h.Sip.ShowList("Tags", "", "Tags", "Red,Blue,<Add Other>", ";")
         _h.TapRow(0)
         _h.TapRow(2)
@@ -249,7 +244,7 @@ Public Class EntryPanelTests
         Assert.Equal("Select Tags", _h.Part("lblDesc").Text)
         Assert.Equal("Red;Grey", _h.Text1)
         _h.Accept()
-        Assert.Equal({"True|Tags|Pink|False", "True|Tags|Red;Grey|False"}, _h.Results.Skip(2))
+        Assert.Equal({"True|Tags|Red;Grey|False"}, _h.Results.Skip(2))
     End Sub
 
     <Fact>

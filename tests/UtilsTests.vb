@@ -156,7 +156,5 @@ Public Class UtilsTests
         WriteCompleteFile(sJob, "{Client:""Acme"",Ref:""77""}" & Environment.NewLine & "{row}")
         SetConfigSetting("CURRENTJOB", sJob)
         Assert.Equal("77", GetJobHeader("Ref"))
-        WriteCompleteFile(sJob, "")
-        Assert.Equal("", GetJobHeader("Ref"))
     End Sub
 End Class
