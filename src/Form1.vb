@@ -102,8 +102,8 @@ Public Class Form1
         ' at right angles (pi/2). For example, a 480 px wide working area gives dLen 4.8, a base
         ' 8.64 back and wings 4.8 out, all doubled on high-res screens.
         BrgDistCalc2D(dPTE.X, dPTE.Y, dBrg, dLen * 1.8, dPT1.X, dPT1.Y)
-        BrgDistCalc2D(dPT1.X, dPT1.Y, dBrg - 1.5707963267948966, dLen, dPT2.X, dPT2.Y)
-        BrgDistCalc2D(dPT1.X, dPT1.Y, dBrg + 1.5707963267948966, dLen, dPT3.X, dPT3.Y)
+        BrgDistCalc2D(dPT1.X, dPT1.Y, dBrg - Math.PI / 2, dLen, dPT2.X, dPT2.Y)
+        BrgDistCalc2D(dPT1.X, dPT1.Y, dBrg + Math.PI / 2, dLen, dPT3.X, dPT3.Y)
 
         Dim graph As System.Drawing.Graphics
         graph = System.Drawing.Graphics.FromImage(_bmp)
