@@ -100,7 +100,7 @@ Public Class pelritoUtils
 
 
             If isPC() = True Then
-                W32_PlaySound(soundFile, IntPtr.Zero, 131072)
+                W32_PlaySound(soundFile, IntPtr.Zero, &H20000)
             Else
                 WCE_PlaySound(soundFile, IntPtr.Zero, &H20000)
             End If
@@ -117,7 +117,7 @@ Public Class pelritoUtils
 
     Private Declare Function W32_PlaySound Lib "winmm.dll" Alias _
      "PlaySoundA" (ByVal lpszName As String, ByVal hModule As IntPtr, _
-     ByVal iSuspend As Integer) As Integer
+     ByVal flags As Integer) As Integer
 
 
     Shared Sub pauseForSecs(ByVal dSecs As Double)
