@@ -559,9 +559,9 @@ Public Class pelritoUtils
 
         If File.Exists(sJob) = False Then Return ""
 
-        Dim objStreamWriter As StreamReader = New StreamReader(sJob)
-        Dim sHeader As String = objStreamWriter.ReadLine() & ""
-        objStreamWriter.Close()
+        Dim objStreamReader As StreamReader = New StreamReader(sJob)
+        Dim sHeader As String = objStreamReader.ReadLine() & ""
+        objStreamReader.Close()
         Return ExtractJSONfield(sField, sHeader)
 
 
