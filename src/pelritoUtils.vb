@@ -280,7 +280,7 @@ Public Class pelritoUtils
 
         Dim strEXE As String
         strEXE = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.GetModules()(0).FullyQualifiedName)
-        strEXE.Trim(CType("\", Char))
+        strEXE.Trim("\"c)
         Return strEXE
 
 
@@ -440,13 +440,13 @@ Public Class pelritoUtils
 
         sNewJSON &= "," & sFieldName & ":" + """" + sNewValue + """"
         If bIsTheLast = True Then sNewJSON &= "},"
-        Return sNewJSON.TrimStart(CType(",", Char))
+        Return sNewJSON.TrimStart(","c)
 
     End Function
     Shared Function ExtractJSONfield(ByVal sField As String, ByVal sJSON As String) As String
         If sField = "" Then Return ""
         sField = "," & sField & ":"
-        sJSON = "," & sJSON.Replace(Environment.NewLine, "").Trim(CType("{", Char))
+        sJSON = "," & sJSON.Replace(Environment.NewLine, "").Trim("{"c)
 
 
         Dim startpos As Integer = sJSON.IndexOf(sField)
@@ -523,7 +523,7 @@ Public Class pelritoUtils
         Dim begin As Integer = sJSON.IndexOf("""", fpos + 1)
         If begin = -1 Then Return ""
         Dim value As String = sJSON.Substring(0, startpos) & sJSON.Substring(begin + 1)
-        Return value.TrimStart(CType(",", Char))
+        Return value.TrimStart(","c)
 
     End Function
 
@@ -538,10 +538,10 @@ Public Class pelritoUtils
         If startpos = -1 Then
             'field not yet defined , so we have to insert it
             Dim p As Integer = sJSON.IndexOf("}")
-            If p = -1 Then Return sJSON.TrimStart(CType(",", Char))
+            If p = -1 Then Return sJSON.TrimStart(","c)
             Dim rest As String = sJSON.Substring(p)
             sJSON = sJSON.Substring(0, p) & "," & sField & ":""" & sNewVal & """" & rest
-            Return sJSON.TrimStart(CType(",", Char))
+            Return sJSON.TrimStart(","c)
         End If
         Dim fpos As Integer = startpos + sSearch.Length
         Dim begin As Integer = sJSON.IndexOf("""", fpos + 1)
@@ -549,7 +549,7 @@ Public Class pelritoUtils
 
         Dim newJSON As String = sJSON.Substring(0, startpos) & "," & sField & ":""" & sNewVal & """" & sJSON.Substring(begin + 1)
         sJSON = newJSON
-        Return sJSON.TrimStart(CType(",", Char))
+        Return sJSON.TrimStart(","c)
 
     End Function
 
@@ -1053,8 +1053,8 @@ Public Class pelritoUtils
             Do  'Loop until end of file.
                 Try
                     '  Read bytes until and error occurs.
-                    intnum = CByte(objReader.ReadByte)
-                    nCheckSum += CLng(intnum)
+                    intnum = objReader.ReadByte
+                    nCheckSum += intnum
                 Catch
                     ' It is expected that an error will occur when the end of
                     ' the file has been reached because the file length is
