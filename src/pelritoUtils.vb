@@ -307,14 +307,12 @@ Public Class pelritoUtils
 
         Next
         'finding the end of the required field
-        Dim stop_ As Long = strline.IndexOf(delim, start + 1)
-        If stop_ = -1 Then
-            stop_ = strline.Length 'this must be the last field
+        Dim endPos As Integer = strline.IndexOf(delim, start + 1)
+        If endPos = -1 Then
+            endPos = strline.Length 'this must be the last field
         End If
 
-        Dim strFiel As String
-        strFiel = strline.Substring(start + 1, stop_ - start - 1)
-        getCSVField = strFiel
+        getCSVField = strline.Substring(start + 1, endPos - start - 1)
 
     End Function
     Shared Function getCSVRemainingFields(ByVal iField As String, ByVal strLine As String, Optional ByVal delim As String = ",") As Object
@@ -547,8 +545,7 @@ Public Class pelritoUtils
         Dim begin As Integer = sJSON.IndexOf("""", fpos + 1)
         If begin = -1 Then Return ""
 
-        Dim newJSON As String = sJSON.Substring(0, startpos) & "," & sField & ":""" & sNewVal & """" & sJSON.Substring(begin + 1)
-        sJSON = newJSON
+        sJSON = sJSON.Substring(0, startpos) & "," & sField & ":""" & sNewVal & """" & sJSON.Substring(begin + 1)
         Return sJSON.TrimStart(","c)
 
     End Function
