@@ -163,8 +163,7 @@ Public Class mButton
         Dim aFiles() As String
         aFiles = IO.Directory.GetFiles(GetMyDaldarixFolder & "\Outbox", "*.unsyncd")
         For Each afile As String In aFiles
-            filePath = afile
-            sCount = ReadCompleteFile(filePath)
+            sCount = ReadCompleteFile(afile)
             count = count + ToInt(sCount)
         Next
         Return count
@@ -393,8 +392,7 @@ Public Class mButton
     Private Function NewFontSize(ByVal f As Font, ByVal iSize As Integer) As Font
         ' Sizes below 8 are taken as multipliers of the current size, so 11 with 2 gives 22.
         If iSize < 8 Then iSize = f.Size * iSize
-        Dim g As New Font(f.Name, iSize, f.Style)
-        Return g
+        Return New Font(f.Name, iSize, f.Style)
     End Function
 
     Public Sub SetLED(ByVal c As Color)
