@@ -711,10 +711,10 @@ Public Class pelritoSIPControl
             txtText.Text = System.IO.Path.GetFileName(sShowFile)
             lnkMarkup.Visible = True
             ' Making the form topmost for one repaint brings it forward with the preview drawn.
-            Dim me1 As Form = DirectCast(Me.TopLevelControl, Form)
-            me1.TopMost = True
-            me1.Refresh()
-            me1.TopMost = False
+            Dim frmHost As Form = DirectCast(Me.TopLevelControl, Form)
+            frmHost.TopMost = True
+            frmHost.Refresh()
+            frmHost.TopMost = False
 
             Call ShowAddOption()
 
@@ -845,11 +845,7 @@ Public Class pelritoSIPControl
     End Sub
 
     Private Function GenPhotoOutboxFolder() As String
-        Dim sOutbox As String
-
-        sOutbox = pelritoUtils.GetMyDaldarixFolder & "\Outbox"
-
-        Return sOutbox
+        Return pelritoUtils.GetMyDaldarixFolder & "\Outbox"
 
 
     End Function
@@ -1032,7 +1028,7 @@ Public Class pelritoSIPControl
     ''' <summary>
     ''' Text counts as an instruction only when it contains ".", ":" and "(".
     ''' </summary>
-    Private Function ContainsInstruction(ByVal sText As String) As String
+    Private Function ContainsInstruction(ByVal sText As String) As Boolean
 
         If Not sText.Contains(".") Then
             Return False
@@ -1190,28 +1186,28 @@ Public Class pelritoSIPControl
     End Sub
 
     Private Sub gridList_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles gridList.Click
-        Dim bAA As Boolean = True
+        Dim bAutoAccept As Boolean = True
         If gridList.ActiveRowIndex < 0 Then Exit Sub
 
         ' Auto-accept needs a press position recorded since the list was configured, and a tap in
         ' the left two thirds. With a 300 px wide grid, taps right of x = 200 only select.
         If giGridMouseDown < 0 Or giGridMouseDown > gridList.Width - (gridList.Width / 3) Then
-            bAA = False
+            bAutoAccept = False
         End If
 
         If _sMultiSepChar <> "" Then
-            bAA = False
+            bAutoAccept = False
         End If
 
         If _sMultiSepChar <> "" Then
             If gridList.Rows(gridList.ActiveRowIndex).Item(0).ToString.ToLower.Contains("other>") Then
-                bAA = True
+                bAutoAccept = True
             End If
 
         End If
 
 
-        ProcessGridClick(gridList.ActiveRowIndex, bAA)
+        ProcessGridClick(gridList.ActiveRowIndex, bAutoAccept)
     End Sub
 
     Private Sub gridList_CustomizeCell(ByVal sender As System.Object, ByVal e As Resco.Controls.SmartGrid.CustomizeCellEventArgs) Handles gridList.CustomizeCell
@@ -1690,7 +1686,7 @@ Public Class pelritoSIPControl
     End Sub
 
 #Region "Keyboard Coding"
-    Private Function ValidDigit(ByVal k As String)
+    Private Function ValidDigit(ByVal k As String) As Boolean
         Dim strValid As String = "0123456789-.+"
         If strValid.IndexOf(k) = -1 Then
             Return False
