@@ -1,4 +1,4 @@
-''' <summary>Photo, sketch and scanner capture through the entry panel (E8 to E11).</summary>
+''' <summary>Photo, sketch and scanner capture through the entry panel.</summary>
 <Collection("UI")>
 Public Class CaptureTests
     Implements IDisposable

@@ -1,6 +1,6 @@
 Imports pelrito
 
-''' <summary>The sketch pad (P1 to P11), driven through Form1's own handlers and its saved file.</summary>
+''' <summary>The sketch pad, driven through Form1's own handlers and its saved file.</summary>
 <Collection("UI")>
 Public Class SketchPadTests
     Private ReadOnly _sJPG As String = Path.Combine(Temp, "zalroRia.jpg")

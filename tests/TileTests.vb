@@ -1,6 +1,6 @@
 Imports pelrito
 
-''' <summary>Tiles (T1 to T4) on a host form, as the entry panel and other programs place them.</summary>
+''' <summary>Tiles on a host form, as the entry panel and other programs place them.</summary>
 <Collection("UI")>
 Public Class TileTests
     Implements IDisposable
