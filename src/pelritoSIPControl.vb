@@ -893,7 +893,7 @@ Public Class pelritoSIPControl
                 txtText.Text = txtText.Text & System.IO.Path.GetFileName(_sTargetFileName) & ","
 
 
-            ElseIf pelritoUtils.getFileLength(sPreviewFile) <= 3 Then
+            ElseIf pelritoUtils.GetFileLength(sPreviewFile) <= 3 Then
                 ' In Yuma multi mode the preview file is at most 3 bytes and holds only the photo
                 ' count; the photos are numbered files beside it. A count of 3 moves
                 ' pelritoPreview1.JPG to pelritoPreview3.JPG onto the target name with 1 to 3
